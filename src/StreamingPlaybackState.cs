@@ -1,0 +1,43 @@
+using System.CodeDom;
+
+namespace mitaVia.evranor
+{
+    public class StreamingPlaybackStateManager
+    {
+        public enum StreamingPlaybackState
+        {
+            Stopped,
+            Playing,
+            Buffering,
+            Paused
+        }
+
+        /// <summary>
+        /// Starts as Stopped, the first enum member, until State is set.
+        /// </summary>
+        private StreamingPlaybackState _state;
+        public delegate void PlayStateChangedEventHandler(StreamingPlaybackState state);
+
+        /// <summary>
+        /// The event is static, so it fires for every manager instance, and a subscriber never
+        /// learns which one changed.
+        /// </summary>
+        public static event PlayStateChangedEventHandler PlayStateChanged;
+
+        public StreamingPlaybackState State
+        {
+            get
+            {
+                return _state;
+            }
+
+            // Raises PlayStateChanged on every assignment, even when the new value equals the
+            // current one.
+            set
+            {
+                _state = value;
+                PlayStateChanged?.Invoke(value);
+            }
+        }
+    }
+}
