@@ -130,7 +130,7 @@ Public Class Program
             Else
                 ' A different server needs a new login and socket, so the socket is closed and
                 ' cleared; the recursive call then takes the Nothing branch below.
-                If Not clientobject.ip = server Then
+                If Not clientobject.ip = New ClientServerObject(server, source, user, password, mode).ip Then
                     ws.Close()
                     ws = Nothing
                     pressPlay(source, server, user, password, mode)

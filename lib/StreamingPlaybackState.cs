@@ -2,9 +2,9 @@ using System.CodeDom;
 
 namespace mitaVia.evranor
 {
-    public class StreamingPlaybackStateManager
+    public class StreamingPlayBackState
     {
-        public enum StreamingPlaybackState
+        public enum PlayState
         {
             Stopped,
             Playing,
@@ -15,8 +15,8 @@ namespace mitaVia.evranor
         /// <summary>
         /// Starts as Stopped, the first enum member, until State is set.
         /// </summary>
-        private StreamingPlaybackState _state;
-        public delegate void PlayStateChangedEventHandler(StreamingPlaybackState state);
+        private PlayState _state;
+        public delegate void PlayStateChangedEventHandler(PlayState state);
 
         /// <summary>
         /// The event is static, so it fires for every manager instance, and a subscriber never
@@ -24,7 +24,7 @@ namespace mitaVia.evranor
         /// </summary>
         public static event PlayStateChangedEventHandler PlayStateChanged;
 
-        public StreamingPlaybackState State
+        public PlayState State
         {
             get
             {
