@@ -631,10 +631,11 @@ Public Class Program
     ''' ws is kept, so the next pressPlay sees IsAlive = False and opens a new connection.
     ''' </summary>
     Public Shared Sub disconnectwebsocket()
-        UpdateMeters(volumemeters, connection, New meterdata With {.right = 0, .left = 0})
         If Not (ws Is Nothing) Then
             ws.Close()
         End If
+        ' Zeroed once the socket is closed, so no audio still arriving redraws the old level.
+        UpdateMeters(volumemeters, connection, New meterdata With {.right = 0, .left = 0})
 
     End Sub
     Public Shared Sub UpdateConnectionStatus(ctx As Dictionary(Of String, JObject), connection As StreamDeckConnection, txt As String, Optional senderror As Boolean = False)
