@@ -14,6 +14,14 @@ Public Class PluginTests
         Return h.Title("s1") = "Connected to " & vbCrLf & "127.0.0.1:" & If(port = 0, h.ServerPort, port)
     End Function
 
+    ''' <summary>Status key s1 and source key k1 (channel 301, the tone) appear, and k1 is pressed.</summary>
+    Private Shared Sub PlayTone(h As Harness)
+        h.Send("willAppear", "ctxstatus", "s1")
+        h.Send("willAppear", "source", "k1", h.Settings("301", 2))
+        h.Send("keyUp", "source", "k1")
+        Assert.True(Harness.WaitFor(Function() Connected(h)))
+    End Sub
+
     <Fact>
     Public Sub StartRegistersOnlyWithLaunchArguments()
         Program.Main(New String() {})
@@ -28,10 +36,7 @@ Public Class PluginTests
     <Fact>
     Public Sub SourceKeyLogsInAndPlays()
         Using h As New Harness()
-            h.Send("willAppear", "ctxstatus", "s1")
-            h.Send("willAppear", "source", "k1", h.Settings("301", 2))
-            h.Send("keyUp", "source", "k1")
-            Assert.True(Harness.WaitFor(Function() Connected(h)))
+            PlayTone(h)
             Assert.Contains("login accepted: u", h.ServerLog)
             Assert.InRange(h.PlayedPeak(), Harness.Tone * 0.9, Harness.Tone * 1.1)
         End Using
@@ -53,12 +58,9 @@ Public Class PluginTests
         Dim otherLog As New StringWriter()
         Dim other As New AudioServer(otherPort, "u", "p", Path.GetTempPath(), TextWriter.Synchronized(otherLog))
         Using h As New Harness()
-            h.Send("willAppear", "ctxstatus", "s1")
-            h.Send("willAppear", "source", "k1", h.Settings("301", 2))
+            PlayTone(h)
             h.Send("willAppear", "source", "k2", h.Settings("302", 2))
             h.Send("willAppear", "source", "k3", h.Settings("301", 2, port:=otherPort))
-            h.Send("keyUp", "source", "k1")
-            Assert.True(Harness.WaitFor(Function() Connected(h)))
             h.Send("keyUp", "source", "k2")
             Assert.True(Harness.WaitFor(Function() h.ServerLog.Contains("switch: {""rtpsource"":""239.192.1.46""}")))
             Assert.Single(h.ServerLog.Split(New String() {"login accepted"}, StringSplitOptions.None).Skip(1))
@@ -101,10 +103,7 @@ Public Class PluginTests
     <Fact>
     Public Sub VolumeKeysChangeThePlayedLevel()
         Using h As New Harness()
-            h.Send("willAppear", "ctxstatus", "s1")
-            h.Send("willAppear", "source", "k1", h.Settings("301", 2))
-            h.Send("keyUp", "source", "k1")
-            Assert.True(Harness.WaitFor(Function() Connected(h)))
+            PlayTone(h)
             ' The first step waits for playing to start, before which the keys have nothing to act on.
             Dim steps = {(New String() {}, 1.0), ({"volup"}, 1.2), ({"voldown", "voldown", "voldown"}, 0.6), ({"mute"}, 0.0), ({"mute"}, 0.6),
                          ({"voldown", "voldown", "voldown", "voldown"}, 0.0), ({"volup"}, 0.2)}

@@ -110,7 +110,7 @@ Namespace StandIn
                 Try
                     If line.Trim() <> "" Then host.Send(line)
                 Catch ex As Exception
-                    Console.WriteLine($"Not sent: {ex.Message}. Type EVENT ACTION CONTEXT [SETTINGS-JSON] or quit.")
+                    Console.WriteLine($"Not sent ({ex.Message}): type EVENT ACTION CONTEXT [SETTINGS-JSON], or quit.")
                 End Try
                 line = Console.ReadLine()
             End While
