@@ -269,10 +269,9 @@ Public Class Program
         End If
 
         ' Mid is 1-based, so IndexOf("=") + 2 is the first character after "=". The length assumes
-        ' the header starts with "JSESSIONID=" (11 characters). For example "JSESSIONID=ABCD"
-        ' gives start 12 and length 4, so the result is "ABCD". Anything after the value in the
-        ' header is kept.
-        Dim jSession = New WebSocketSharp.Net.Cookie("JSESSIONID", Mid(cookies, cookies.IndexOf("=") + 2, cookies.Length - 11))
+        ' the header starts with "JSESSIONID=" (11 characters) and ends the value at the first ";".
+        ' For example "JSESSIONID=ABCD; Path=/" gives start 12 and length 4, so the result is "ABCD".
+        Dim jSession = New WebSocketSharp.Net.Cookie("JSESSIONID", Mid(cookies, cookies.IndexOf("=") + 2, cookies.Split(";"c)(0).Length - 11))
 
         ws.SetCookie(jSession)
         ' Handlers are attached before Connect, so OnOpen cannot fire unobserved.

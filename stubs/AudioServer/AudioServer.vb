@@ -1,9 +1,10 @@
 ' Stand-in for the remote audio server that source keys log in to, which is not to be had here.
 ' POST /index.html with member_name and member_password logs in: the right pair gets a new
-' JSESSIONID cookie. The WebSocket /opus?audiotype=A&source=S&encoderrate=R, opened with that
-' cookie, streams FOLDER/S.wav (48 kHz, 16-bit stereo, looping; silence where there is none) as
-' Opus frames of 20 ms at real-time pace; {"rtpsource": "X"} or {"soundcardsource": "X"} switches
-' the stream to X. Each answer about the source is the text "Source_Updated".
+' JSESSIONID cookie, with the usual attributes after it. The WebSocket
+' /opus?audiotype=A&source=S&encoderrate=R, opened with that cookie, streams FOLDER/S.wav (48 kHz,
+' 16-bit stereo, looping; silence where there is none) as Opus frames of 20 ms at real-time pace;
+' {"rtpsource": "X"} or {"soundcardsource": "X"} switches the stream to X. Each answer about the
+' source is the text "Source_Updated".
 Imports System.Collections.Concurrent
 Imports System.IO
 Imports System.Net
@@ -45,7 +46,7 @@ Namespace StandIn
             If form("member_name") = user AndAlso form("member_password") = password Then
                 Dim id = Guid.NewGuid().ToString("N").ToUpperInvariant()
                 sessionIds(id) = True
-                e.Response.Headers.Add("Set-Cookie", "JSESSIONID=" & id)
+                e.Response.Headers.Add("Set-Cookie", "JSESSIONID=" & id & "; Path=/; HttpOnly")
                 page = "Logged in"
                 Log.WriteLine($"login accepted: {form("member_name")}")
             Else
@@ -131,7 +132,11 @@ Namespace StandIn
                 Dim length = encoder.Encode(frame, 0, AudioServer.FrameSize, packet, 0, packet.Length)
                 Dim data(length - 1) As Byte
                 Array.Copy(packet, data, length)
-                Send(data)
+                Try
+                    Send(data)
+                Catch ex As InvalidOperationException
+                    Exit While ' closed since the state was read
+                End Try
                 sent += 20
                 If sent > clock.ElapsedMilliseconds Then Thread.Sleep(CInt(sent - clock.ElapsedMilliseconds))
             End While
