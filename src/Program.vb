@@ -571,18 +571,22 @@ Public Class Program
 
                                                     End Sub
 
-        ' Removing the context from settings is enough to stop drawing on it, because UpdateMeters
-        ' and updateSourceTileImg skip contexts that have no settings.
+        ' The context leaves settings and, for a status or meter key, its list, so nothing is
+        ' drawn on it until it appears again.
         AddHandler connection.OnWillDisappear, Sub(sender, args)
                                                    SyncLock settings
                                                        If settings.ContainsKey(args.Event.Context) Then
                                                            settings.Remove(args.Event.Context)
                                                        End If
                                                        If ctxstatus.ContainsKey(args.Event.Context) Then
-                                                           settings.Remove(args.Event.Context)
+                                                           SyncLock ctxstatus
+                                                               ctxstatus.Remove(args.Event.Context)
+                                                           End SyncLock
                                                        End If
                                                        If volumemeters.ContainsKey(args.Event.Context) Then
-                                                           settings.Remove(args.Event.Context)
+                                                           SyncLock volumemeters
+                                                               volumemeters.Remove(args.Event.Context)
+                                                           End SyncLock
                                                        End If
                                                    End SyncLock
                                                End Sub
@@ -654,6 +658,8 @@ Public Class Program
                     ' The resource image is drawn onto a new bitmap so the key gets an image that
                     ' does not depend on the resource stream.
                     Dim s = System.Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream("mitaVia.action1.bmp")
+                    g.Dispose()
+                    bmp.Dispose()
                     bmp = DirectCast(Image.FromStream(s), Bitmap)
 
                     Dim bmpCopy = New Bitmap(bmp.Width, bmp.Height)
@@ -661,16 +667,24 @@ Public Class Program
                     g1.DrawImage(bmp, 0, 0)
 
                     connection.SetImageAsync(bmpCopy, kvp.Key)
+                    g1.Dispose()
+                    bmpCopy.Dispose()
+                    bmp.Dispose()
+                    s.Dispose()
                 Else
 
                     ' On error every status key gets the same solid red 40x40 image.
-                    g.FillRectangle(New SolidBrush(Color.FromArgb(255, 217, 0, 0)), 0, 0, 40, 40)
+                    Using red As New SolidBrush(Color.FromArgb(255, 217, 0, 0))
+                        g.FillRectangle(red, 0, 0, 40, 40)
+                    End Using
                     connection.SetImageAsync(bmp, kvp.Key)
 
                 End If
 
             Next
         End SyncLock
+        g.Dispose()
+        bmp.Dispose()
 
     End Sub
     ''' <summary>
@@ -690,6 +704,8 @@ Public Class Program
 
                 If Not cfg Is Nothing Then
                     Dim s = System.Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream("mitaVia.action1.bmp")
+                    g.Dispose()
+                    bmp.Dispose()
                     bmp = DirectCast(Image.FromStream(s), Bitmap)
 
                     Dim bmpCopy = New Bitmap(bmp.Width, bmp.Height)
@@ -706,15 +722,21 @@ Public Class Program
                     g1.TranslateTransform(0, 288) ' set offset x = 0 ,y = OutputImage.Height
                     g1.ScaleTransform(1, -1) ' inverse the Y but not X
                     ' The left bar spans x 75 to 145 and the right bar spans x 155 to 225.
-                    g1.FillRectangle(New SolidBrush(Color.Green), 75, 0, 70, maxlefttx)
-                    g1.FillRectangle(New SolidBrush(Color.Green), 155, 0, 70, maxrighttx)
+                    g1.FillRectangle(Brushes.Green, 75, 0, 70, maxlefttx)
+                    g1.FillRectangle(Brushes.Green, 155, 0, 70, maxrighttx)
 
                     connection.SetImageAsync(bmpCopy, kvp.Key)
+                    g1.Dispose()
+                    bmpCopy.Dispose()
+                    bmp.Dispose()
+                    s.Dispose()
                 End If
 
             Next
 
         End SyncLock
+        g.Dispose()
+        bmp.Dispose()
 
     End Sub
 
@@ -877,10 +899,14 @@ Public Class Program
                 ' resource image.
                 If active = True Then
 
-                    g.FillRectangle(New SolidBrush(Color.FromArgb(255, 34, 139, 34)), 0, 0, 40, 40)
+                    Using green As New SolidBrush(Color.FromArgb(255, 34, 139, 34))
+                        g.FillRectangle(green, 0, 0, 40, 40)
+                    End Using
                     connection.SetImageAsync(bmp, context)
                 Else
                     Dim s = System.Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream("mitaVia.action1.bmp")
+                    g.Dispose()
+                    bmp.Dispose()
                     bmp = DirectCast(Image.FromStream(s), Bitmap)
 
                     Dim bmpCopy = New Bitmap(bmp.Width, bmp.Height)
@@ -888,11 +914,17 @@ Public Class Program
                     g1.DrawImage(bmp, 0, 0)
 
                     connection.SetImageAsync(bmpCopy, context)
+                    g1.Dispose()
+                    bmpCopy.Dispose()
+                    bmp.Dispose()
+                    s.Dispose()
 
                 End If
             End If
 
         End SyncLock
+        g.Dispose()
+        bmp.Dispose()
 
     End Sub
 
@@ -906,6 +938,8 @@ Public Class Program
             ' unchanged.
             If kvp.Value.ContainsKey("serveraddress") AndAlso kvp.Value.ContainsKey("serversource") Then
                 Dim s = System.Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream("mitaVia.action1.bmp")
+                g.Dispose()
+                bmp.Dispose()
                 bmp = DirectCast(Image.FromStream(s), Bitmap)
 
                 Dim bmpCopy = New Bitmap(bmp.Width, bmp.Height)
@@ -913,9 +947,15 @@ Public Class Program
                 g1.DrawImage(bmp, 0, 0)
 
                 connection.SetImageAsync(bmpCopy, kvp.Key)
+                g1.Dispose()
+                bmpCopy.Dispose()
+                bmp.Dispose()
+                s.Dispose()
 
             End If
         Next
+        g.Dispose()
+        bmp.Dispose()
 
     End Sub
 
