@@ -1,5 +1,3 @@
-using System.CodeDom;
-
 namespace mitaVia.evranor
 {
     public class StreamingPlayBackState

@@ -43,7 +43,7 @@ Public Class Program
     Public Shared rawSrc As BufferedWaveProvider
     Public Shared rawSrc1 As BufferedWaveProvider
     Public Shared WithEvents PlayBackState As New StreamingPlayBackState
-    Public Shared rplaysettings As New serversettings
+    Public Shared rplaysettings As New ServerSettings
     Public Shared connected As Boolean = False
     Private Shared _segmentFrames As Integer
     Private Shared _bytesPerSegment As Integer
@@ -60,7 +60,7 @@ Public Class Program
     Public Shared sequenceerrors As Integer = 0
     Public Shared rtpsource As String
     Private Shared volumeProvider As VolumeWaveProvider16
-    Public Shared pendingconnection As List(Of pendingConnection)
+    Public Shared pendingconnection As List(Of PendingConnection)
     Public Shared ws As WebSocket
 
     Public Shared prevvolume As Single
@@ -119,7 +119,7 @@ Public Class Program
     Public Shared Sub pressPlay(ByVal source As String, ByVal server As String, ByVal user As String, ByVal password As String, ByVal mode As Integer)
 
         ' Meters are zeroed first so they do not hold the old source's last level while switching.
-        UpdateMeters(volumemeters, connection, New meterdata With {.right = 0, .left = 0})
+        UpdateMeters(volumemeters, connection, New MeterData With {.Right = 0, .Left = 0})
 
         If Not ws Is Nothing Then
             If Not ws.IsAlive Then
@@ -196,7 +196,7 @@ Public Class Program
         End If
     End Sub
 
-    Private Shared Sub playstateChanged(state As StreamingPlayBackState.PlayState) Handles PlayBackState.playStateChanged
+    Private Shared Sub playstateChanged(state As StreamingPlayBackState.PlayState) Handles PlayBackState.PlayStateChanged
         Select Case state
             Case StreamingPlayBackState.PlayState.Buffering
                 Exit Select
@@ -638,7 +638,7 @@ Public Class Program
             ws.Close()
         End If
         ' Zeroed once the socket is closed, so no audio still arriving redraws the old level.
-        UpdateMeters(volumemeters, connection, New meterdata With {.right = 0, .left = 0})
+        UpdateMeters(volumemeters, connection, New MeterData With {.Right = 0, .Left = 0})
 
     End Sub
     Public Shared Sub UpdateConnectionStatus(ctx As Dictionary(Of String, JObject), connection As StreamDeckConnection, txt As String, Optional senderror As Boolean = False)
@@ -691,7 +691,7 @@ Public Class Program
     ''' Draws two bars over the resource image for each meter key that also has settings; meterdata
     ''' values are percentages 0 to 100.
     ''' </summary>
-    Public Shared Sub UpdateMeters(meters As Dictionary(Of String, JObject), connection As StreamDeckConnection, meterdata As meterdata)
+    Public Shared Sub UpdateMeters(meters As Dictionary(Of String, JObject), connection As StreamDeckConnection, meterdata As MeterData)
         Dim bmp = New Bitmap(40, 40)
 
         Dim g = Graphics.FromImage(bmp)
@@ -714,8 +714,8 @@ Public Class Program
 
                     ' The percentage is scaled to 288 pixels; for example left = 50 gives a bar
                     ' 144 pixels high.
-                    Dim maxlefttx As Integer = CInt(meterdata.left * 288 / 100)
-                    Dim maxrighttx As Integer = CInt(meterdata.right * 288 / 100)
+                    Dim maxlefttx As Integer = CInt(meterdata.Left * 288 / 100)
+                    Dim maxrighttx As Integer = CInt(meterdata.Right * 288 / 100)
 
                     ' With the origin moved to y = 288 and Y flipped, the bars grow upward from
                     ' the bottom edge of a 288-pixel-tall image.
@@ -837,7 +837,7 @@ Public Class Program
     ''' Converts peak amplitude to a 0 to 100 meter value on a -50 to 0 dB scale. For example,
     ''' amplitude 0.1 gives -20 dB, which gives (-20 + 50) / 50 = 0.6, so 60.
     ''' </summary>
-    Private Shared Function update_meters(amplitudeL As Double, amplitudeR As Double) As meterdata
+    Private Shared Function update_meters(amplitudeL As Double, amplitudeR As Double) As MeterData
 
         Dim dMinLevel As Double = -50      ' dB
         Dim dMaxLevel As Double = 0
@@ -861,11 +861,11 @@ Public Class Program
         End If
 
         'percent
-        Dim PercentL = (dbValueL - dMinLevel) / (dMaxLevel - dMinLevel)
+        Dim percentL = (dbValueL - dMinLevel) / (dMaxLevel - dMinLevel)
         Dim percentR = (dbValueR - dMinLevel) / (dMaxLevel - dMinLevel)
 
 
-        Return New meterdata With {.left = 100 * PercentL, .right = 100 * percentR}
+        Return New MeterData With {.Left = 100 * percentL, .Right = 100 * percentR}
 
     End Function
 
