@@ -422,14 +422,9 @@ Public Class Program
                     System.Diagnostics.Debug.WriteLine($"App Terminate: {args.Event.Payload.Application}")
                 End Sub
 
-        Dim devices = New Dictionary(Of String, Integer)()
-
-        Dim contextList = New List(Of String)()
         settings = New Dictionary(Of String, JObject)()
         volumemeters = New Dictionary(Of String, JObject)()
         ctxstatus = New Dictionary(Of String, JObject)()
-
-        Dim fDebug = True
 
         Dim audioFormat As New WaveFormat(48000, 16, 2)
         rawSrc1 = New BufferedWaveProvider(audioFormat)
@@ -454,8 +449,6 @@ Public Class Program
         .WriteTo.RollingFile("buttonlog-{Date}.txt", retainedFileCountLimit:=31) _
         .CreateLogger()
         loggerFactory.AddSerilog(loggerConfig, False)
-
-        Dim ct = connection
 
         AddHandler connection.OnKeyDown, Sub(sender, args)
 
@@ -487,9 +480,7 @@ Public Class Program
                                                ' Source keys connect on key up, not key down.
                                                Case "com.gallerel.remoteplay.source"
                                                    If settings.ContainsKey(args.Event.Context) Then
-                                                       If settings.ContainsKey(args.Event.Context) Then
-                                                           ConnectSource(args.Event.Context)
-                                                       End If
+                                                       ConnectSource(args.Event.Context)
                                                    End If
                                                Case Else
                                            End Select
@@ -499,7 +490,6 @@ Public Class Program
 
                                                 Select Case args.Event.Action
                                                     Case "com.gallerel.remoteplay.source"
-                                                        Dim test = ""
                                                         ' Settings are stored before the tiles are
                                                         ' repainted, because the repaint reads them.
                                                         Program.CaptureSettings(args.Event.Context, args.Event.Payload.Settings)
@@ -543,7 +533,6 @@ Public Class Program
 
         AddHandler connection.OnPropertyInspectorDidAppear,
                 Sub(sender, args)
-                    Dim test = ""
                 End Sub
 
         AddHandler connection.OnPropertyInspectorDidDisappear,
@@ -555,7 +544,6 @@ Public Class Program
 
                                                         Select Case args.Event.Action
                                                             Case "com.gallerel.remoteplay.source"
-                                                                Dim test = ""
                                                                 Program.CaptureSettings(args.Event.Context, args.Event.Payload.Settings)
                                                             Case "com.gallerel.remoteplay.volmeter"
                                                                 SyncLock volumemeters
@@ -648,9 +636,6 @@ Public Class Program
 
         SyncLock ctxstatus
             For Each kvp As KeyValuePair(Of String, JObject) In ctxstatus.ToArray()
-
-                Dim meterdata As JObject
-                settings.TryGetValue(kvp.Key, meterdata)
 
                 connection.SetTitleAsync(txt, kvp.Key)
 
