@@ -38,10 +38,10 @@ Public Class Program
     Public Shared _playBuffer As BufferedWaveProvider
     Public Shared _decoder As OpusDecoder
     Public Shared clientobject As ClientServerObject
-    Public Shared TcpClient As Thread
+    Public Shared clientThread As Thread
     Public Shared UDP As Thread
     Public Shared rawSrc As BufferedWaveProvider
-    Public Shared rawSrc1 As BufferedWaveProvider
+    Public Shared meterBuffer As BufferedWaveProvider
     Public Shared WithEvents PlayBackState As New StreamingPlayBackState
     Public Shared rplaysettings As New ServerSettings
     Public Shared connected As Boolean = False
@@ -67,7 +67,7 @@ Public Class Program
     Public Shared mutestatus As Boolean = False
     Public Shared loggerFactory As LoggerFactory
     Public Shared lastCallLogExpireTime As Integer = 20
-    Public Shared loggerConfig As Serilog.ILogger
+    Public Shared logger As Serilog.ILogger
     ''' <summary>
     ''' Launch arguments passed by the Stream Deck application; all four must be present or
     ''' RunPlugin is never called.
@@ -96,8 +96,8 @@ Public Class Program
             End If
         Next
 
-        Dim cmdParser As New Parser(Sub([with])
-                                        With [with]
+        Dim cmdParser As New Parser(Sub(parserSettings)
+                                        With parserSettings
                                             .EnableDashDash = True
                                             .CaseInsensitiveEnumValues = True
                                             .CaseSensitive = False
@@ -125,8 +125,8 @@ Public Class Program
             If Not ws.IsAlive Then
                 'start new connection
                 clientobject = New ClientServerObject(server, source, user, password, mode)
-                TcpClient = New Thread(AddressOf ClientBegin)
-                TcpClient.Start(clientobject)
+                clientThread = New Thread(AddressOf ClientBegin)
+                clientThread.Start(clientobject)
             Else
                 ' A different server needs a new login and socket, so the socket is closed and
                 ' cleared; the recursive call then takes the Nothing branch below.
@@ -149,8 +149,8 @@ Public Class Program
         Else
             'start new connection
             clientobject = New ClientServerObject(server, source, user, password, mode)
-            TcpClient = New Thread(AddressOf ClientBegin)
-            TcpClient.Start(clientobject)
+            clientThread = New Thread(AddressOf ClientBegin)
+            clientThread.Start(clientobject)
         End If
 
         ' Drops audio already queued from the previous source so it does not play after the
@@ -214,7 +214,7 @@ Public Class Program
     ''' Returns True only when there are no SslPolicyErrors, so any certificate error makes the
     ''' login POST throw.
     ''' </summary>
-    Private Shared Function AcceptAllCertifications(ByVal sender As [Object], ByVal certification As X509Certificate, ByVal chain As X509Chain, ByVal policyErrors As SslPolicyErrors) As Boolean
+    Private Shared Function AcceptValidCertificates(ByVal sender As [Object], ByVal certification As X509Certificate, ByVal chain As X509Chain, ByVal policyErrors As SslPolicyErrors) As Boolean
         Return policyErrors = SslPolicyErrors.None
     End Function
 
@@ -230,10 +230,10 @@ Public Class Program
             ws = Nothing
         End If
 
-        Dim JWTclient As New CookieAwareWebClient()
+        Dim loginClient As New CookieAwareWebClient()
         ' This callback is process-wide and applies to every HttpWebRequest, including the login
         ' below.
-        ServicePointManager.ServerCertificateValidationCallback = New RemoteCertificateValidationCallback(AddressOf AcceptAllCertifications)
+        ServicePointManager.ServerCertificateValidationCallback = New RemoteCertificateValidationCallback(AddressOf AcceptValidCertificates)
 
         Try
             ws = New WebSocket(client.ssl & client.ip & "/opus?audiotype=" & client.mode & "&source=" & client.source & "&encoderrate=64000")
@@ -246,7 +246,7 @@ Public Class Program
                 ws.SslConfiguration.EnabledSslProtocols = SslProtocols.Tls12
             End If
 
-            JWTclient.BaseAddress = client.http & client.ip
+            loginClient.BaseAddress = client.http & client.ip
             Dim loginData As NameValueCollection = New NameValueCollection() From {
             {"member_name", client.user},
             {"member_password", client.password}
@@ -254,14 +254,14 @@ Public Class Program
 
             ' Any exception here, including a certificate or HTTP error, shows the red "Cant
             ' Connect to" status and ends the attempt.
-            JWTclient.UploadValues("index.html", "POST", loginData)
+            loginClient.UploadValues("index.html", "POST", loginData)
         Catch ex As Exception
-            loggerConfig.Information("Client Begin Fail - " & ex.Message)
+            logger.Information("Client Begin Fail - " & ex.Message)
             UpdateConnectionStatus(ctxstatus, connection, "Cant Connect to" & vbCrLf & client.ip, True)
             Exit Sub
         End Try
 
-        Dim cookies = JWTclient.ResponseHeaders("Set-Cookie")
+        Dim cookies = loginClient.ResponseHeaders("Set-Cookie")
         ' No Set-Cookie header is treated as a rejected login.
         If cookies Is Nothing Then
             UpdateConnectionStatus(ctxstatus, connection, "Login Failed", True)
@@ -288,15 +288,15 @@ Public Class Program
 
             If e.IsBinary Then
 
-                Dim Sample As Integer
+                Dim decodedLength As Integer
                 Dim opus As Byte() = e.RawData
                 ' Audio that arrives before OnOpen has created the decoder is dropped.
                 If _decoder Is Nothing Then Return
-                Dim pcm As Byte() = _decoder.Decode(opus, opus.Length, Sample)
+                Dim pcm As Byte() = _decoder.Decode(opus, opus.Length, decodedLength)
                 _bytesReceived = opus.Length
 
                 If Not _playBuffer Is Nothing Then
-                    _playBuffer.AddSamples(pcm, 0, Sample)
+                    _playBuffer.AddSamples(pcm, 0, decodedLength)
                 Else
                     ' The packet that triggers creation of the playback chain is not queued.
                     CreatePlayBuffer()
@@ -304,15 +304,15 @@ Public Class Program
 
                 If Not _waveOut Is Nothing Then
                     If _waveOut.PlaybackState = NAudio.Wave.PlaybackState.Playing Then
-                        ' rawSrc1 feeds only the meter chain; reading postVolumeMeter pulls
+                        ' meterBuffer feeds only the meter chain; reading postVolumeMeter pulls
                         ' through sampleChannel and raises StreamVolume, which redraws the meter
                         ' keys.
-                        rawSrc1.AddSamples(pcm, 0, Sample)
-                        ' A VB array bound is the upper index, so this buffer holds Sample + 1
-                        ' elements.
-                        Dim lbuffer(Sample) As Single
-                        postVolumeMeter.Read(lbuffer, 0, Sample)
-                        sampleChannel.Read(lbuffer, 0, Sample)
+                        meterBuffer.AddSamples(pcm, 0, decodedLength)
+                        ' A VB array bound is the upper index, so this buffer holds
+                        ' decodedLength + 1 elements.
+                        Dim lbuffer(decodedLength) As Single
+                        postVolumeMeter.Read(lbuffer, 0, decodedLength)
+                        sampleChannel.Read(lbuffer, 0, decodedLength)
 
                         packetcount += 1
                     End If
@@ -379,7 +379,7 @@ Public Class Program
                         Catch ex As Exception
                             ' A tile without sourcetype throws above, and it is then treated as
                             ' type 2.
-                            loggerConfig.Information("No Source Type Set for this Tile so Defaulting to From Source")
+                            logger.Information("No Source Type Set for this Tile so Defaulting to From Source")
                             sourcestring = Common.livewire_to_multicast((TryCast(kvp.Value.Item("serversource"), JValue)).Value, "From Source")
                         End Try
                         If sourcestring = clientobject.source Then
@@ -393,7 +393,7 @@ Public Class Program
                 End If
             Next
         Catch ex As Exception
-            loggerConfig.Information("UpdateSourceTiles Fail - " & ex.Message)
+            logger.Information("UpdateSourceTiles Fail - " & ex.Message)
         End Try
     End Sub
 
@@ -427,28 +427,28 @@ Public Class Program
         ctxstatus = New Dictionary(Of String, JObject)()
 
         Dim audioFormat As New WaveFormat(48000, 16, 2)
-        rawSrc1 = New BufferedWaveProvider(audioFormat)
+        meterBuffer = New BufferedWaveProvider(audioFormat)
         ' The meter buffer holds 20 seconds and drops new audio when full, since it is read only
         ' when packets arrive.
-        rawSrc1.BufferDuration = TimeSpan.FromSeconds(20)
-        rawSrc1.DiscardOnBufferOverflow = True
+        meterBuffer.BufferDuration = TimeSpan.FromSeconds(20)
+        meterBuffer.DiscardOnBufferOverflow = True
 
-        sampleChannel = New SampleChannel(rawSrc1)
+        sampleChannel = New SampleChannel(meterBuffer)
 
         AddHandler sampleChannel.PreVolumeMeter, AddressOf OnPreVolumeMeter
 
-        ' Meter chain: rawSrc1 -> sampleChannel -> postVolumeMeter, separate from the playback
+        ' Meter chain: meterBuffer -> sampleChannel -> postVolumeMeter, separate from the playback
         ' chain in CreatePlayBuffer.
         postVolumeMeter = New MeteringSampleProvider(sampleChannel)
         AddHandler postVolumeMeter.StreamVolume, AddressOf OnPostVolumeMeter
 
         loggerFactory = New LoggerFactory()
 
-        loggerConfig = New LoggerConfiguration() _
+        logger = New LoggerConfiguration() _
         .MinimumLevel.Debug() _
         .WriteTo.RollingFile("buttonlog-{Date}.txt", retainedFileCountLimit:=31) _
         .CreateLogger()
-        loggerFactory.AddSerilog(loggerConfig, False)
+        loggerFactory.AddSerilog(logger, False)
 
         AddHandler connection.OnKeyDown, Sub(sender, args)
 
@@ -699,16 +699,16 @@ Public Class Program
 
                     ' The percentage is scaled to 288 pixels; for example left = 50 gives a bar
                     ' 144 pixels high.
-                    Dim maxlefttx As Integer = CInt(meterdata.Left * 288 / 100)
-                    Dim maxrighttx As Integer = CInt(meterdata.Right * 288 / 100)
+                    Dim leftBarHeight As Integer = CInt(meterdata.Left * 288 / 100)
+                    Dim rightBarHeight As Integer = CInt(meterdata.Right * 288 / 100)
 
                     ' With the origin moved to y = 288 and Y flipped, the bars grow upward from
                     ' the bottom edge of a 288-pixel-tall image.
                     g1.TranslateTransform(0, 288) ' set offset x = 0 ,y = OutputImage.Height
                     g1.ScaleTransform(1, -1) ' inverse the Y but not X
                     ' The left bar spans x 75 to 145 and the right bar spans x 155 to 225.
-                    g1.FillRectangle(Brushes.Green, 75, 0, 70, maxlefttx)
-                    g1.FillRectangle(Brushes.Green, 155, 0, 70, maxrighttx)
+                    g1.FillRectangle(Brushes.Green, 75, 0, 70, leftBarHeight)
+                    g1.FillRectangle(Brushes.Green, 155, 0, 70, rightBarHeight)
 
                     connection.SetImageAsync(bmpCopy, kvp.Key)
                     g1.Dispose()
@@ -801,11 +801,11 @@ Public Class Program
                 pressPlay(serverstring, serveraddress, serveruser, serverpassword, sourcetype)
 
                 ' The log line records the user but not the password.
-                loggerConfig.Information("Press Play Source - " & serverstring & " Address - " & serveraddress & " - user - " & serveruser & " - sourcetype -" & sourcetype)
+                logger.Information("Press Play Source - " & serverstring & " Address - " & serveraddress & " - user - " & serveruser & " - sourcetype -" & sourcetype)
 
             End If
         Catch ex As Exception
-            loggerConfig.Information("Connect Source Fail - " & ex.Message)
+            logger.Information("Connect Source Fail - " & ex.Message)
             UpdateConnectionStatus(ctxstatus, connection, "Error", True)
 
         End Try
@@ -814,7 +814,7 @@ Public Class Program
 
     Public Shared Sub OnPostVolumeMeter(sender As Object, e As StreamVolumeEventArgs)
         ' we know it is stereo
-        UpdateMeters(volumemeters, connection, update_meters(e.MaxSampleValues(0), e.MaxSampleValues(1)))
+        UpdateMeters(volumemeters, connection, ToMeterData(e.MaxSampleValues(0), e.MaxSampleValues(1)))
 
     End Sub
 
@@ -822,7 +822,7 @@ Public Class Program
     ''' Converts peak amplitude to a 0 to 100 meter value on a -50 to 0 dB scale. For example,
     ''' amplitude 0.1 gives -20 dB, which gives (-20 + 50) / 50 = 0.6, so 60.
     ''' </summary>
-    Private Shared Function update_meters(amplitudeL As Double, amplitudeR As Double) As MeterData
+    Private Shared Function ToMeterData(amplitudeL As Double, amplitudeR As Double) As MeterData
 
         Dim dMinLevel As Double = -50      ' dB
         Dim dMaxLevel As Double = 0
