@@ -214,7 +214,7 @@ Public Class Program
     ''' Returns True only when there are no SslPolicyErrors, so any certificate error makes the
     ''' login POST throw.
     ''' </summary>
-    Private Shared Function AcceptValidCertificates(ByVal sender As [Object], ByVal certification As X509Certificate, ByVal chain As X509Chain, ByVal policyErrors As SslPolicyErrors) As Boolean
+    Private Shared Function AcceptValidCertificates(ByVal sender As Object, ByVal certification As X509Certificate, ByVal chain As X509Chain, ByVal policyErrors As SslPolicyErrors) As Boolean
         Return policyErrors = SslPolicyErrors.None
     End Function
 
@@ -704,7 +704,7 @@ Public Class Program
 
                     ' With the origin moved to y = 288 and Y flipped, the bars grow upward from
                     ' the bottom edge of a 288-pixel-tall image.
-                    g1.TranslateTransform(0, 288) ' set offset x = 0 ,y = OutputImage.Height
+                    g1.TranslateTransform(0, 288) ' set offset x = 0, y = the image height
                     g1.ScaleTransform(1, -1) ' inverse the Y but not X
                     ' The left bar spans x 75 to 145 and the right bar spans x 155 to 225.
                     g1.FillRectangle(Brushes.Green, 75, 0, 70, leftBarHeight)
